@@ -465,6 +465,7 @@ Public Class Form1
             'INIT STATUS SYSTEM
             StatusExe.WriteString("BEGINS", "EXECUTEKILLALOT", "TRUE")
             CreateCheckLMI()
+            PostInstallWG()
         Catch ex As Exception
 
         End Try
@@ -496,7 +497,7 @@ Public Class Form1
             allNICs = Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces
             For Each nic In allNICs
                 MAC_address = nic.GetPhysicalAddress.ToString
-                MAC_address = MAC_address(0) & MAC_address(1) & ":" & MAC_address(2) & MAC_address(3) & ":" & MAC_address(4) & MAC_address(5) & ":" & MAC_address(6) & MAC_address(7) & ":" & MAC_address(8) & MAC_address(9) & ":" & MAC_address(10) & MAC_address(11)
+                If MAC_address <> "" Then MAC_address = MAC_address(0) & MAC_address(1) & ":" & MAC_address(2) & MAC_address(3) & ":" & MAC_address(4) & MAC_address(5) & ":" & MAC_address(6) & MAC_address(7) & ":" & MAC_address(8) & MAC_address(9) & ":" & MAC_address(10) & MAC_address(11)
                 If MAC_address <> "" And nic.OperationalStatus = Net.NetworkInformation.OperationalStatus.Up And MAC_address.IndexOf("000000000") = -1 Then 'es un adaptador que esta up y tiene dirección MAc valida
                     VARS.MAC.Add(MAC_address)
                     If nic.OperationalStatus = Net.NetworkInformation.OperationalStatus.Up And (nic.NetworkInterfaceType = Net.NetworkInformation.NetworkInterfaceType.Ethernet Or nic.NetworkInterfaceType = Net.NetworkInformation.NetworkInterfaceType.Wireless80211 Or nic.NetworkInterfaceType = Net.NetworkInformation.NetworkInterfaceType.GigabitEthernet) And nic.GetIPProperties.UnicastAddresses.Count Then
@@ -588,17 +589,17 @@ Public Class Form1
         numExe = Convert.ToInt32(PostInstall.GetString("POSTINSTALL", "NUMEXE", "0"))
         If numExe <> 0 Then
             ExcecuteRunMe()
-            PostInstall.GetString("POSTINSTALL", "NUMEXE", "0")
-            PostInstall.GetString("POSTINSTALL", "EXECUTE", "FALSE")
+            PostInstall.WriteString("POSTINSTALL", "NUMEXE", "0")
+            PostInstall.WriteString("POSTINSTALL", "EXECUTE", "FALSE")
             WriteLog("POSTINSTALL", "ITERACION " & PostInstall.GetString("POSTINSTALL", "NUMEXE", "0"))
         End If
-        PostInstall.GetString("POSTINSTALL", "EXECUTE", "FALSE")
+        PostInstall.WriteString("POSTINSTALL", "EXECUTE", "FALSE")
     End Sub
 
     Private Sub ExcecuteRunMe()
         CreateRunMe()
         Try
-            PostInstall.GetString("POSTINSTALL", "EXECUTE", "TRUE")
+            PostInstall.WriteString("POSTINSTALL", "EXECUTE", "TRUE")
             System.Diagnostics.Process.Start("c:\sonda\bin\AutoRunMe.bat")
         Catch ex As Exception
 
@@ -696,6 +697,7 @@ Public Class Form1
             Dim myStreamReader As StreamReader = New StreamReader(myHttpWebResponse.GetResponseStream())
             responseString = myStreamReader.ReadToEnd
 
+            myHttpWebResponse.Close()
             myHttpWebResponse = Nothing
             myStreamReader = Nothing
             myHttpWebRequest = Nothing

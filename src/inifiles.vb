@@ -59,6 +59,7 @@ Public Class INIFiles
                 Dim datas As HttpWebResponse = req.GetResponse()
                 Dim streamReader As New IO.StreamReader(datas.GetResponseStream())
                 Dim txt As String = streamReader.ReadToEnd()
+                datas.Close()
                 datas = Nothing
                 streamReader = Nothing
                 req = Nothing
@@ -153,7 +154,7 @@ Public Class INIFiles
         Return GetPrivateProfileInt(Section, Key, [Default], "c:\sonda\" & Filename & ".ini")
     End Function
     Function GetBoolean(ByVal Section As String, ByVal Key As String, ByVal [Default] As Boolean) As Boolean
-        Return GetPrivateProfileInt(Section, Key, (If([Default], -1, 0)), strIniFile) = 1
+        Return GetPrivateProfileInt(Section, Key, (If([Default], -1, 0)), strIniFile) <> 0
     End Function
     Sub WriteString(ByVal Section As String, ByVal Key As String, ByVal Value As String)
         WritePrivateProfileString(Section, Key, Value, strIniFile)
