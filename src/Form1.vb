@@ -31,9 +31,10 @@ Public Class Form1
     Private Callback As ServerStatusCallback
 
 #Region "RDP FUNCTIONS"
-    Public Declare Function SystemParametersInfoSS Lib "user32" Alias "SystemParametersInfoA" (ByVal uAction As Long, ByVal uParam As Long, ByRef lpvParam As Long, ByVal fuWinIni As Long) As Long
-    Public Declare Function SwitchDesktop Lib "user32" (ByVal hDesktop As Long) As Boolean
-    Public Declare Function OpenDesktop Lib "user32" Alias "OpenDesktopA" (ByVal lpszDesktop As String, ByVal dwFlags As Long, ByVal fInherit As Boolean, ByVal dwDesiredAccess As Long) As Long
+    Public Declare Function SystemParametersInfoSS Lib "user32" Alias "SystemParametersInfoA" (ByVal uAction As Integer, ByVal uParam As Integer, ByRef lpvParam As Integer, ByVal fuWinIni As Integer) As Integer
+    Public Declare Function SwitchDesktop Lib "user32" (ByVal hDesktop As IntPtr) As Boolean
+    Public Declare Function OpenDesktop Lib "user32" Alias "OpenDesktopA" (ByVal lpszDesktop As String, ByVal dwFlags As Integer, ByVal fInherit As Boolean, ByVal dwDesiredAccess As Integer) As IntPtr
+    Public Declare Function CloseDesktop Lib "user32" (ByVal hDesktop As IntPtr) As Boolean
 
     Public Const DESKTOP_CREATEMENU As Long = 4
     Public Const DESKTOP_CREATEWINDOW As Long = 2
@@ -145,7 +146,7 @@ Public Class Form1
         isDesktopLocked = False
         Dim retval As Long
         Dim lErr As Long
-        Dim hDesktop As Long
+        Dim hDesktop As IntPtr
 
         hDesktop = OpenDesktop("Default", 0, False, DESKTOP_SWITCHDESKTOP)
         If hDesktop = 0 Then
@@ -153,6 +154,7 @@ Public Class Form1
         Else
             retval = SwitchDesktop(hDesktop)
             lErr = Err.LastDllError
+            CloseDesktop(hDesktop)
             If retval = 0 Then
                 If lErr = 0 Then
                     WriteLog("KILLALOT", "Desktop is locked. Rebooting")
@@ -265,6 +267,7 @@ Public Class Form1
 
     Public Function post(ByVal address As String, ByVal mensaje As String, ByVal timeOut As Integer) As String
         Dim valReturn As String = "_NULL"
+        Dim response As WebResponse = Nothing
         Try
             Dim request As WebRequest = WebRequest.Create(address)
             request.Method = "POST"
@@ -276,7 +279,7 @@ Public Class Form1
             Dim dataStream As Stream = request.GetRequestStream()
             dataStream.Write(byteArray, 0, byteArray.Length)
             dataStream.Close()
-            Dim response As WebResponse = request.GetResponse()
+            response = request.GetResponse()
             dataStream = response.GetResponseStream()
             Dim reader As StreamReader = New StreamReader(dataStream)
             valReturn = reader.ReadToEnd()
@@ -285,6 +288,7 @@ Public Class Form1
             response.Close()
             Return valReturn
         Catch ex As Exception
+            If response IsNot Nothing Then response.Close()
             Return valReturn
         End Try
     End Function

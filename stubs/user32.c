@@ -4,17 +4,22 @@
 
 #define SPI_SCREENSAVERRUNNING 114
 
-int64_t OpenDesktopA(const char *desktop, int64_t flags, int inherit, int64_t access)
+void *OpenDesktopA(const char *desktop, uint32_t flags, int inherit, uint32_t access)
 {
-    return 1;                                    /* a handle to the one desktop */
+    return (void *)1;                            /* a handle to the one desktop */
 }
 
-int SwitchDesktop(int64_t desktop)
+int SwitchDesktop(void *desktop)
 {
     return 1;                                    /* succeeds: the desktop is not locked */
 }
 
-int64_t SystemParametersInfoA(int64_t action, int64_t param, int64_t *value, int64_t winini)
+int CloseDesktop(void *desktop)
+{
+    return 1;
+}
+
+int SystemParametersInfoA(uint32_t action, uint32_t param, int32_t *value, uint32_t winini)
 {
     if (action == SPI_SCREENSAVERRUNNING && value) *value = 0;
     return 1;
