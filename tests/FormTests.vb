@@ -4,7 +4,7 @@ Imports Xunit
 Public Class FormTests
 
     <Fact>
-    Sub J18_getFilesMatchesEachPattern()
+    Sub getFilesMatchesEachPattern()
         Dim folder As String = Path.Combine(Path.GetTempPath(), "killalot-j18")
         Directory.CreateDirectory(folder)
         For Each name As String In {"a.log", "b.dat", "c.txt"}
@@ -17,7 +17,7 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Sub J1_StartMarksItselfCountsAndKeepsItsGuid()
+    Sub StartMarksItselfCountsAndKeepsItsGuid()
         InRunFolder()
         File.Delete("c:\sonda\QOE.ini")
         File.Delete("c:\sonda\bin\begins.ini")
@@ -40,7 +40,7 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Sub J2_ButtonTogglesStopServiceAndActivationReadsItBack()
+    Sub ButtonTogglesStopServiceAndActivationReadsItBack()
         Using f As Form1 = Start()
             VARS.StatusExe.WriteString("BEGINS", "STOPSERVICE", "FALSE")
             Handler(f, "Form1_Activated")
@@ -58,7 +58,7 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Sub J3_CloseMarksItselfEndedAndReleasesSnmp()
+    Sub CloseMarksItselfEndedAndReleasesSnmp()
         Dim f As Form1 = Start()
         Handler(f, "Button1_Click")
         Assert.True(f.IsDisposed)
@@ -69,7 +69,7 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Sub J4_TrayClickShowsTheWindowAndTimer2HidesIt()
+    Sub TrayClickShowsTheWindowAndTimer2HidesIt()
         Using f As Form1 = Start()
             Handler(f, "NotifyIcon1_Click")
             Assert.True(f.TopLevel)
@@ -82,7 +82,7 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Sub J12_VncStartsInViewModeOn5959WithRegistrationRefused()
+    Sub VncStartsInViewModeOn5959WithRegistrationRefused()
         InRunFolder()
         File.Delete("vncwraplib.log")
         Using f As Form1 = Start()
@@ -94,7 +94,7 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Sub J13_SnmpAnswersTheHostOfTheHostIniForItsCommunityOnly()
+    Sub SnmpAnswersTheHostOfTheHostIniForItsCommunityOnly()
         InRunFolder()
         VARS.INI.WriteString("MAIN", "HOST", "probe-j13")
         Using f As Form1 = Start()
@@ -120,7 +120,7 @@ Public Class FormTests
     End Function
 
     <Fact>
-    Sub J14_PostInstallRunsOnceAtStart()
+    Sub PostInstallRunsOnceAtStart()
         InRunFolder()
         File.Delete(VARS.PostInstall.FileName)
         File.Delete(VARS.Runme)

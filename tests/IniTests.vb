@@ -4,10 +4,10 @@ Imports Xunit
 Public Class IniTests
 
     <Fact>
-    Sub J15_ReadsWritesAndDefaultsOfAnIniFile()
+    Sub ReadsWritesAndDefaultsOfAnIniFile()
         InRunFolder()
-        File.Delete("c:\sonda\J15.ini")
-        Dim ini As New INIFiles("c:\sonda\J15.ini")
+        File.Delete("c:\sonda\IniTest.ini")
+        Dim ini As New INIFiles("c:\sonda\IniTest.ini")
         Assert.Equal("none", ini.GetString("S", "K", "none"))
         Assert.Equal(7, ini.GetInteger("S", "N", 7))
         Assert.True(ini.GetBoolean("S", "B", True))
@@ -22,27 +22,27 @@ Public Class IniTests
         Assert.False(ini.GetBoolean("S", "B", True))
         ini.WriteBoolean("S", "B", True)
         Assert.True(ini.GetBoolean("S", "B", False))
-        Assert.Equal({"[S]", "K=second", "N=42", "B=-1"}, File.ReadAllLines("c:\sonda\J15.ini"))
-        ini.WriteStringTo("J15", "T", "K", " to ")
-        ini.WriteIntegerTo("J15", "T", "N", 5)
-        Assert.Equal("to", ini.GetStringFrom("J15", "t", "K", "none"))
-        Assert.Equal(5, ini.GetIntegerFrom("J15", "T", "n", 0))
-        Assert.Equal(0, ini.GetIntegerFrom("J15", "T", "missing", 0))
+        Assert.Equal({"[S]", "K=second", "N=42", "B=-1"}, File.ReadAllLines("c:\sonda\IniTest.ini"))
+        ini.WriteStringTo("IniTest", "T", "K", " to ")
+        ini.WriteIntegerTo("IniTest", "T", "N", 5)
+        Assert.Equal("to", ini.GetStringFrom("IniTest", "t", "K", "none"))
+        Assert.Equal(5, ini.GetIntegerFrom("IniTest", "T", "n", 0))
+        Assert.Equal(0, ini.GetIntegerFrom("IniTest", "T", "missing", 0))
     End Sub
 
     <Fact>
-    Sub J15_CountersAddAndReset()
+    Sub CountersAddAndReset()
         InRunFolder()
-        VARS.INI.counterReset("J15_COUNT")
-        VARS.INI.counterAdd("J15_COUNT")
-        VARS.INI.counterAdd("j15_count")
-        Assert.Equal(2, Counter("J15_COUNT"))
-        VARS.INI.counterReset("J15_COUNT")
-        Assert.Equal(0, Counter("J15_COUNT"))
+        VARS.INI.counterReset("IniTest_COUNT")
+        VARS.INI.counterAdd("IniTest_COUNT")
+        VARS.INI.counterAdd("initest_count")
+        Assert.Equal(2, Counter("IniTest_COUNT"))
+        VARS.INI.counterReset("IniTest_COUNT")
+        Assert.Equal(0, Counter("IniTest_COUNT"))
     End Sub
 
     <Fact>
-    Sub J17_DiscoverAddsTheMacOfEachInterface()
+    Sub DiscoverAddsTheMacOfEachInterface()
         Dim before As Integer = VARS.MAC.Count
         VARS.INI.Discover()
         Dim expected As List(Of String) = Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces() _

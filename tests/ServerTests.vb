@@ -4,7 +4,7 @@ Imports Xunit
 Public Class ServerTests
 
     <Fact>
-    Sub J6_KeepAliveCountsEachServerAndKeepsTheOneThatAnswered()
+    Sub KeepAliveCountsEachServerAndKeepsTheOneThatAnswered()
         InRunFolder()
         VARS.INI.WriteStringTo("QOE", "QOE", "SERVER1", "http://SERVER1")
         VARS.INI.WriteStringTo("QOE", "QOE", "SERVER2", "http://localhost:1") ' nothing listens there
@@ -23,7 +23,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Sub J11_TrafficReportStartsAtTheServersMinuteAndWritesFromItsSecondTick()
+    Sub TrafficReportStartsAtTheServersMinuteAndWritesFromItsSecondTick()
         Using f As Form1 = Start()
             VARS.INI.WriteString("BTS", "BTS_1_RESULT_CBI", "BTS_IN")
             VARS.INI.WriteString("BTS", "BTS_1_RESULT_CBO", "BTS_OUT")
@@ -47,7 +47,7 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Sub J16_GetIniFileSavesTheServedIniWithCrlfAndWantsALicence()
+    Sub GetIniFileSavesTheServedIniWithCrlfAndWantsALicence()
         InRunFolder()
         Dim host As String = Net.Dns.GetHostName()
         File.WriteAllText(Path.Combine("monitor", "ini", host & ".ini"), "[MAIN]" & vbLf & "HOST=served-j16" & vbLf)

@@ -6,7 +6,7 @@ Public Class WatchdogTests
     Const Hosts As String = "C:\Windows\System32\drivers\etc\hosts"
 
     <Fact>
-    Sub J5_Timer1EndsCrashDialogsAndCountsAMissingProbe()
+    Sub Timer1EndsCrashDialogsAndCountsAMissingProbe()
         Using f As Form1 = Start()
             ' Sonda.exe first: its lower id ends the probe search before the killed WerFault.exe,
             ' which Mono can no longer name once it is gone.
@@ -41,17 +41,17 @@ Public Class WatchdogTests
     End Sub
 
     <Fact>
-    Sub J7_KillTickKillsTheProbeWhenCSondaIsQuiet()
+    Sub KillTickKillsTheProbeWhenCSondaIsQuiet()
         AssertWatchdog("Kill_Tick", "C:\sonda", Function() VARS.OK)
     End Sub
 
     <Fact>
-    Sub J8_KillSondaTickKillsTheProbeWhenItsLogsAreQuiet()
+    Sub KillSondaTickKillsTheProbeWhenItsLogsAreQuiet()
         AssertWatchdog("KillSonda_Tick", "C:\sonda\LogSonda", Function() VARS.SONDA_OK)
     End Sub
 
     <Fact>
-    Sub J9_RebootMeRestartsAfterFiveFailedPingsAndAnAnswerResetsTheCount()
+    Sub RebootMeRestartsAfterFiveFailedPingsAndAnAnswerResetsTheCount()
         Using f As Form1 = Start()
             File.Delete(Hosts)
             File.Delete("shutdown.log")
@@ -78,7 +78,7 @@ Public Class WatchdogTests
     End Sub
 
     <Fact>
-    Sub J10_RestartLmiStopsLogMeInAndStartsItOnlyWhenAskedAndOnline()
+    Sub RestartLmiStopsLogMeInAndStartsItOnlyWhenAskedAndOnline()
         Using f As Form1 = Start()
             File.WriteAllText(Hosts, "127.0.0.1 www.yahoo.com" & vbLf)
             File.Delete("services.state")
