@@ -128,7 +128,7 @@ Public Class Form1
         For Each FileFilter As String In MultipleFilters
             alFiles.AddRange(Directory.GetFiles(SourceFolder, FileFilter, searchOption))
         Next
-        Return alFiles.ToArray(Type.GetType("System.String"))
+        Return alFiles.ToArray(GetType(String))
     End Function
 
     Function SSRunning() As Boolean
@@ -271,8 +271,7 @@ Public Class Form1
         Try
             Dim request As WebRequest = WebRequest.Create(address)
             request.Method = "POST"
-            Dim postData As String = mensaje
-            Dim byteArray As Byte() = Encoding.UTF8.GetBytes(postData)
+            Dim byteArray As Byte() = Encoding.UTF8.GetBytes(mensaje)
             request.Timeout = timeOut
             request.ContentType = "application/x-www-form-urlencoded"
             request.ContentLength = byteArray.Length
@@ -357,8 +356,8 @@ Public Class Form1
                 Dim offset As Integer = CInt(myTimeZone.GetUtcOffset(DateTime.Now()).TotalSeconds)
                 Dim timestamp As String = "u=" & Math.Round(U, 0).ToString() & "&UTC=" & (Math.Round(UTC, 0) + offset).ToString() & "&offset=" & offset.ToString() & "&GUID=" & APPGUID & "&HOST=" & Net.Dns.GetHostName() & "&SERIALNUMBER=" & SERIE & "&data="
                 Dim data As String = String.Empty
-                data &= VARS.INI.GetString("BTS", "BTS_1_RESULT_CBI", CInt(-1)) & " " & ConsumedBytesIn.ToString() & vbCrLf
-                data &= VARS.INI.GetString("BTS", "BTS_1_RESULT_CBO", CInt(-1)) & " " & ConsumedBytesOut.ToString() & vbCrLf
+                data &= VARS.INI.GetString("BTS", "BTS_1_RESULT_CBI", "-1") & " " & ConsumedBytesIn.ToString() & vbCrLf
+                data &= VARS.INI.GetString("BTS", "BTS_1_RESULT_CBO", "-1") & " " & ConsumedBytesOut.ToString() & vbCrLf
                 Dim datFile As String = "c:\sonda\POST\" & Now.ToShortDateString.Replace("-", "").Replace("/", "") & "-" & Now.ToShortTimeString.Replace(":", "") & ".dat"
                 File.WriteAllText(datFile, timestamp & data)
             Catch ex As Exception
@@ -378,9 +377,7 @@ Public Class Form1
 #Region "initSync"
 #Region "minuteLeft"
     Private Function minuteLeft() As String
-        Dim str As String = ""
-        str = post(minuteLeftURL, "", 6000)
-        Return str
+        Return post(minuteLeftURL, "", 6000)
     End Function
 #End Region
     Private Function initSync() As Boolean
@@ -389,8 +386,7 @@ Public Class Form1
             U = (Now.ToUniversalTime - New Date(1970, 1, 1)).TotalSeconds
             UTC = (Date.UtcNow.ToUniversalTime - New Date(1970, 1, 1)).TotalSeconds
 
-            Dim timeM As String = String.Empty
-            timeM = minuteLeft()
+            Dim timeM As String = minuteLeft()
             If Not timeM.Equals("_NULL") Then
                 Dim spm As Integer = Integer.Parse(timeM) * 60 * 1000
                 SendBytesRecived.Interval = spm
@@ -410,7 +406,7 @@ Public Class Form1
             Callback = New ServerStatusCallback(AddressOf Me.OnServerStatusChange)
             ' Initialize Server
             Dim pwd As String = "VNC_PASSWORD"
-            Dim port As Integer = Convert.ToInt32(5959)
+            Dim port As Integer = 5959
             Dim viewmode As Boolean = True
             Dim ret As Integer = CheckRegistration("licensee@vendor.example", "REGISTRATION_KEY")
             HttpTunnelConfiguration(False, "0.0.0.0", 8888, 5901, 5902)
@@ -588,9 +584,8 @@ Public Class Form1
     End Sub
 
     Private Sub PostInstallWG()
-        Dim numExe As Integer = 0
         WriteNewPostInstall()
-        numExe = Convert.ToInt32(PostInstall.GetString("POSTINSTALL", "NUMEXE", "0"))
+        Dim numExe As Integer = Convert.ToInt32(PostInstall.GetString("POSTINSTALL", "NUMEXE", "0"))
         If numExe <> 0 Then
             ExcecuteRunMe()
             PostInstall.WriteString("POSTINSTALL", "NUMEXE", "0")
@@ -675,7 +670,6 @@ Public Class Form1
         Dim valReturn As Boolean = True
         Dim ver As String
         Dim workingID As String
-        Dim postData As String
         Dim responseString As String
         Dim myHttpWebRequest As HttpWebRequest
         Dim myHttpWebResponse As HttpWebResponse

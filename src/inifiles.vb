@@ -85,10 +85,9 @@ Public Class INIFiles
     End Function
 
     Public Function GetIniFile(ByVal f As String) As Boolean
-        Dim ret = True
         If GetINIs(f) Then
             If GetString("MAIN", "LIC", "") <> "" Then
-                Return ret
+                Return True
             End If
 
         End If
@@ -97,7 +96,6 @@ Public Class INIFiles
 
     Public Sub Discover()
         Try
-            Dim hostname As String = Dns.GetHostName()
             Dim mac As NetworkInterface() = NetworkInterface.GetAllNetworkInterfaces()
             Dim ip As String = ""
             For Each n In mac
