@@ -599,11 +599,11 @@ Public Class Form1
         CreateRunMe()
         Try
             PostInstall.WriteString("POSTINSTALL", "EXECUTE", "TRUE")
-            System.Diagnostics.Process.Start("c:\sonda\bin\AutoRunMe.bat")
+            System.Diagnostics.Process.Start(Runme)
         Catch ex As Exception
 
         End Try
-        DeleteFile("c:\sonda\bin\AutoRunMe.bat")
+        DeleteFile(Runme)
 
     End Sub
 
@@ -661,7 +661,7 @@ Public Class Form1
         sb.AppendLine("net start WatchDogService")
         sb.AppendLine("exit")
         Try
-            System.IO.File.WriteAllText("c:\sonda\bin\AutoRunMe.bat", sb.ToString())
+            System.IO.File.WriteAllText(Runme, sb.ToString())
         Catch ex As Exception
         End Try
     End Sub

@@ -43,7 +43,7 @@ Public Class INIFiles
                     f = Dns.GetHostName()
                 End If
 
-                Dim op As String = "c:\sonda\" & f & ".ini"
+                Dim op As String = SystemDir & f & ".ini"
                 Try
                     System.IO.File.Delete(op)
                 Catch ex As Exception
@@ -139,7 +139,7 @@ Public Class INIFiles
     Function GetStringFrom(ByVal Filename As String, ByVal Section As String, ByVal Key As String, ByVal [Default] As String) As String
         Try
             Dim sb As New StringBuilder(122256)
-            Dim i As Integer = GetPrivateProfileString(Section, Key, [Default], sb, sb.Capacity, "c:\sonda\" & Filename & ".ini")
+            Dim i As Integer = GetPrivateProfileString(Section, Key, [Default], sb, sb.Capacity, SystemDir & Filename & ".ini")
             Return (If(i > 0, Left(sb.ToString(), i), ""))
         Catch ex As Exception
             Return ""
@@ -149,7 +149,7 @@ Public Class INIFiles
         Return GetPrivateProfileInt(Section, Key, [Default], strIniFile)
     End Function
     Function GetIntegerFrom(ByVal Filename As String, ByVal Section As String, ByVal Key As String, ByVal [Default] As Integer) As Integer
-        Return GetPrivateProfileInt(Section, Key, [Default], "c:\sonda\" & Filename & ".ini")
+        Return GetPrivateProfileInt(Section, Key, [Default], SystemDir & Filename & ".ini")
     End Function
     Function GetBoolean(ByVal Section As String, ByVal Key As String, ByVal [Default] As Boolean) As Boolean
         Return GetPrivateProfileInt(Section, Key, (If([Default], -1, 0)), strIniFile) <> 0
@@ -160,7 +160,7 @@ Public Class INIFiles
     End Sub
     Sub WriteStringTo(ByVal strFileName As String, ByVal Section As String, ByVal Key As String, ByVal Value As String)
 
-        WritePrivateProfileString(Section, Key, Value, "c:\sonda\" & strFileName & ".ini")
+        WritePrivateProfileString(Section, Key, Value, SystemDir & strFileName & ".ini")
         Flush()
     End Sub
     Sub WriteInteger(ByVal Section As String, ByVal Key As String, ByVal Value As Integer)
