@@ -99,8 +99,8 @@ Public Class Form1
 #End Region
 
     Public Function OnServerStatusChange(ByVal nServerStatus As Integer) As Integer
-        Dim c As ServerStatus = CType(nServerStatus, ServerStatus)
-        Select Case c
+        Dim status As ServerStatus = CType(nServerStatus, ServerStatus)
+        Select Case status
             Case ServerStatus.ServerStopped
 
             Case ServerStatus.ClientConnecting

@@ -36,44 +36,44 @@ Public Class INIFiles
             Return strIniFile
         End Get
     End Property
-    Private Function GetINIs(ByVal f As String) As Boolean
-        For Each v As String In MAC
+    Private Function GetINIs(ByVal iniName As String) As Boolean
+        For Each macAddress As String In MAC
             Try
-                If f = "" Then
-                    f = Dns.GetHostName()
+                If iniName = "" Then
+                    iniName = Dns.GetHostName()
                 End If
 
-                Dim op As String = SystemDir & f & ".ini"
+                Dim iniPath As String = SystemDir & iniName & ".ini"
                 Try
-                    System.IO.File.Delete(op)
+                    System.IO.File.Delete(iniPath)
                 Catch ex As Exception
 
                 End Try
 
-                v = v.Replace(":", "")
-                Dim u As String = KillALot.VARS.ServerSEC & "/api/getIni/" & v & "/" & f
-                Dim cp As New System.Net.Cache.RequestCachePolicy(System.Net.Cache.RequestCacheLevel.BypassCache)
-                Dim req As HttpWebRequest = HttpWebRequest.Create(u)
-                req.CachePolicy = cp
+                macAddress = macAddress.Replace(":", "")
+                Dim url As String = KillALot.VARS.ServerSEC & "/api/getIni/" & macAddress & "/" & iniName
+                Dim cachePolicy As New System.Net.Cache.RequestCachePolicy(System.Net.Cache.RequestCacheLevel.BypassCache)
+                Dim req As HttpWebRequest = HttpWebRequest.Create(url)
+                req.CachePolicy = cachePolicy
 
-                Dim datas As HttpWebResponse = req.GetResponse()
-                Dim streamReader As New IO.StreamReader(datas.GetResponseStream())
+                Dim response As HttpWebResponse = req.GetResponse()
+                Dim streamReader As New IO.StreamReader(response.GetResponseStream())
                 Dim txt As String = streamReader.ReadToEnd()
-                datas.Close()
-                datas = Nothing
+                response.Close()
+                response = Nothing
                 streamReader = Nothing
                 req = Nothing
-                Dim nt As String = txt.Replace(vbLf, vbCrLf)
+                Dim crlfText As String = txt.Replace(vbLf, vbCrLf)
 
-                Dim sw As StreamWriter = New StreamWriter(op, False)
-                sw.WriteLine(nt)
+                Dim sw As StreamWriter = New StreamWriter(iniPath, False)
+                sw.WriteLine(crlfText)
                 sw.Dispose()
                 sw.Close()
 
                 If KillALot.VARS.INI.GetString("MAIN", "LIC", "") <> "" Then
 
-                    KillALot.VARS.INI.WriteString("MAIN", vbCrLf & "MAC", v)
-                    KillALot.VARS.WORKINGMAC = v
+                    KillALot.VARS.INI.WriteString("MAIN", vbCrLf & "MAC", macAddress)
+                    KillALot.VARS.WORKINGMAC = macAddress
                     Return True
                 Else
                     KillALot.VARS.WORKINGMAC = ""
@@ -84,8 +84,8 @@ Public Class INIFiles
         Next
     End Function
 
-    Public Function GetIniFile(ByVal f As String) As Boolean
-        If GetINIs(f) Then
+    Public Function GetIniFile(ByVal iniName As String) As Boolean
+        If GetINIs(iniName) Then
             If GetString("MAIN", "LIC", "") <> "" Then
                 Return True
             End If
@@ -96,19 +96,19 @@ Public Class INIFiles
 
     Public Sub Discover()
         Try
-            Dim mac As NetworkInterface() = NetworkInterface.GetAllNetworkInterfaces()
+            Dim nics As NetworkInterface() = NetworkInterface.GetAllNetworkInterfaces()
             Dim ip As String = ""
-            For Each n In mac
+            For Each nic In nics
                 Try
-                    Dim ts = n.GetPhysicalAddress.ToString
-                    Dim tsx As String = ts(0) & ts(1) & ":" & ts(2) & ts(3) & ":" & ts(4) & ts(5) & ":" & ts(6) & ts(7) & ":" & ts(8) & ts(9) & ":" & ts(10) & ts(11)
-                    KillALot.VARS.MAC.Add(tsx)
+                    Dim address = nic.GetPhysicalAddress.ToString
+                    Dim macAddress As String = address(0) & address(1) & ":" & address(2) & address(3) & ":" & address(4) & address(5) & ":" & address(6) & address(7) & ":" & address(8) & address(9) & ":" & address(10) & address(11)
+                    KillALot.VARS.MAC.Add(macAddress)
 
-                    If tsx <> "" And n.OperationalStatus = OperationalStatus.Up And tsx.IndexOf("000000000") = -1 Then
-                        If (n.OperationalStatus = OperationalStatus.Up And (n.NetworkInterfaceType = NetworkInterfaceType.Ethernet Or n.NetworkInterfaceType = NetworkInterfaceType.Wireless80211 Or n.NetworkInterfaceType = NetworkInterfaceType.GigabitEthernet)) And n.GetIPProperties().UnicastAddresses.Count Then
-                            For i = 0 To n.GetIPProperties().UnicastAddresses.Count - 1
-                                If n.GetIPProperties().UnicastAddresses(i).Address.ToString.Contains(".") Then
-                                    ip = ip & n.GetIPProperties().UnicastAddresses(i).Address.ToString & ";"
+                    If macAddress <> "" And nic.OperationalStatus = OperationalStatus.Up And macAddress.IndexOf("000000000") = -1 Then
+                        If (nic.OperationalStatus = OperationalStatus.Up And (nic.NetworkInterfaceType = NetworkInterfaceType.Ethernet Or nic.NetworkInterfaceType = NetworkInterfaceType.Wireless80211 Or nic.NetworkInterfaceType = NetworkInterfaceType.GigabitEthernet)) And nic.GetIPProperties().UnicastAddresses.Count Then
+                            For i = 0 To nic.GetIPProperties().UnicastAddresses.Count - 1
+                                If nic.GetIPProperties().UnicastAddresses(i).Address.ToString.Contains(".") Then
+                                    ip = ip & nic.GetIPProperties().UnicastAddresses(i).Address.ToString & ";"
                                 End If
                             Next
                         End If
@@ -116,7 +116,7 @@ Public Class INIFiles
                 Catch ex As Exception
 
                 End Try
-            Next n
+            Next nic
             Try
                 ip = ip.Remove(ip.Length - 1, 1)
             Catch ex As Exception
